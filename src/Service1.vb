@@ -19,13 +19,14 @@ Public Class Service1
     Private Sub SetSettings()
         Dim Settings As Array = Nothing
         Settings = GetSettings(progpath)
-        If Not Settings(2) < 15 Then
+        If Not Settings(1) < 15 Then
             Interval = Settings(1)
 
         End If
     End Sub
 
     Protected Overrides Sub OnStart(ByVal args() As String)
+        SetSettings()
         Me.BackgroundWorker1.RunWorkerAsync()
     End Sub
 

@@ -16,8 +16,8 @@ Public Class debug
         settings = GetSettings(progpath)
 
 
-        ' Index 26 uses the same array layout that modMail reads from.
-        lblTest.Text = settings(26)
+        ' Index 25 is the subject in the array layout that modMail reads from.
+        lblTest.Text = settings(25)
 
 
     End Sub
