@@ -40,6 +40,7 @@ Module modMail
 
                 smtp.Send(oEmailMessage)
                 oEmailMessage.Dispose()
+                smtp.Dispose()
 
                 System.Diagnostics.EventLog.WriteEntry("FailSafe Alert", "Email alert has been sent on " & host)
 

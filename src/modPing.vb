@@ -83,6 +83,9 @@ Module modPing
             request = Nothing
             Return 1
         Catch ex As Exception
+            ' An error status such as 404 still carries a response, which holds its connection until closed.
+            Dim failed As System.Net.WebException = TryCast(ex, System.Net.WebException)
+            If failed IsNot Nothing AndAlso failed.Response IsNot Nothing Then failed.Response.Close()
             request = Nothing
             Return 0
         End Try

@@ -3,8 +3,8 @@ Module modProcess
     Private Interval As Integer = 15
 
     ''' <summary>
-    ''' Each line not containing "#" needs four fields, type;host;script;seconds, or the indexing
-    ''' below throws.
+    ''' Each line not containing "#" and not blank needs four fields, type;host;script;seconds, or
+    ''' the indexing below throws, and the file is closed on the way out.
     ''' </summary>
     Public Function ReadHosts()
         Dim HostPath As String = progpath & "\hosts.txt"
@@ -19,34 +19,35 @@ Module modProcess
 
         Dim sr As IO.StreamReader
         sr = New IO.StreamReader(fs)
-        Do While sr.Peek <> -1
+        Try
+            Do While sr.Peek <> -1
 
-            GoODLine = sr.ReadLine()
-            If (Not GoODLine.Contains("#")) Then
-                Dim Params As String() = GoODLine.Split(";")
-                Dim Type, Host, Script As String
+                GoODLine = sr.ReadLine()
+                If (Not GoODLine.Contains("#")) AndAlso GoODLine.Trim() <> "" Then
+                    Dim Params As String() = GoODLine.Split(";")
+                    Dim Type, Host, Script As String
 
-                Type = Params(0)
-                Host = Params(1)
-                Script = Params(2)
-                ' This overwrites the module Interval, so after the loop it holds the last line's
-                ' value.
-                Interval = Params(3)
+                    Type = Params(0)
+                    Host = Params(1)
+                    Script = Params(2)
+                    ' This overwrites the module Interval, so after the loop it holds the last line's
+                    ' value.
+                    Interval = Params(3)
 
-                ' Types other than ICMP or HTTP are skipped in any letter case.
-                If Type.ToUpper = "ICMP" Then
-                    PingHosts(Host, Script, Interval * 1000)
-                ElseIf Type.ToUpper = "HTTP" Then
-                    wwwHosts(Host, Script, Interval * 1000)
-                Else
+                    ' Types other than ICMP or HTTP are skipped in any letter case.
+                    If Type.ToUpper = "ICMP" Then
+                        PingHosts(Host, Script, Interval * 1000)
+                    ElseIf Type.ToUpper = "HTTP" Then
+                        wwwHosts(Host, Script, Interval * 1000)
+                    Else
 
+                    End If
                 End If
-            End If
-        Loop
-
-
-        sr.Close()
-        fs.Close()
+            Loop
+        Finally
+            sr.Close()
+            fs.Close()
+        End Try
         Return Nothing
     End Function
 

@@ -31,11 +31,11 @@ Public Class CheckTests
     End Sub
 
     <Fact>
-    Public Sub HostsFileIsCreatedEmptyAndSkipsCommentsAndOtherTypes()
+    Public Sub HostsFileIsCreatedEmptyAndSkipsCommentsBlankLinesAndOtherTypes()
         Dim port = Service.ClosedPort()
         Using missing As New Service(Nothing),
             rules As New Service("HTTP;http://127.0.0.1:" & port & "/#note;touch DIR/comment;0" & vbLf &
-                "FTP;http://127.0.0.1:" & port & "/;touch DIR/ftp;0" & vbLf &
+                "FTP;http://127.0.0.1:" & port & "/;touch DIR/ftp;0" & vbLf & vbLf &
                 "http;http://127.0.0.1:" & port & "/;touch DIR/lower;0", Service.AlertEnable, "False")
             missing.Start()
             rules.Start()
