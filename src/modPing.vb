@@ -30,21 +30,21 @@ Module modPing
     ''' Uses the same rule as Ping over 10 web requests, so at least 5 responses are needed for the
     ''' URL to count as up.
     ''' </summary>
-    Public Function www(strComputer As String)
+    Public Function www(hyperlink As String)
         Dim pingScore As Integer = 0
 
         'Request URL
-        pingScore = pingScore + urlHit(strComputer)
-        pingScore = pingScore + urlHit(strComputer)
-        pingScore = pingScore + urlHit(strComputer)
-        pingScore = pingScore + urlHit(strComputer)
-        pingScore = pingScore + urlHit(strComputer)
+        pingScore = pingScore + urlHit(hyperlink)
+        pingScore = pingScore + urlHit(hyperlink)
+        pingScore = pingScore + urlHit(hyperlink)
+        pingScore = pingScore + urlHit(hyperlink)
+        pingScore = pingScore + urlHit(hyperlink)
 
-        pingScore = pingScore + urlHit(strComputer)
-        pingScore = pingScore + urlHit(strComputer)
-        pingScore = pingScore + urlHit(strComputer)
-        pingScore = pingScore + urlHit(strComputer)
-        pingScore = pingScore + urlHit(strComputer)
+        pingScore = pingScore + urlHit(hyperlink)
+        pingScore = pingScore + urlHit(hyperlink)
+        pingScore = pingScore + urlHit(hyperlink)
+        pingScore = pingScore + urlHit(hyperlink)
+        pingScore = pingScore + urlHit(hyperlink)
 
         If pingScore > 4 Then
             Return True

@@ -8,7 +8,7 @@ Module modProcess
     ''' </summary>
     Public Function ReadHosts()
         Dim HostPath As String = progpath & "\hosts.txt"
-        Dim GoODLine As String
+        Dim HostLine As String
         ' Creating an empty file lets the open below succeed, and an empty file means no hosts are
         ' checked.
         If (Not My.Computer.FileSystem.FileExists(HostPath)) Then
@@ -22,9 +22,9 @@ Module modProcess
         Try
             Do While sr.Peek <> -1
 
-                GoODLine = sr.ReadLine()
-                If (Not GoODLine.Contains("#")) AndAlso GoODLine.Trim() <> "" Then
-                    Dim Params As String() = GoODLine.Split(";")
+                HostLine = sr.ReadLine()
+                If (Not HostLine.Contains("#")) AndAlso HostLine.Trim() <> "" Then
+                    Dim Params As String() = HostLine.Split(";")
                     Dim Type, Host, Script As String
 
                     Type = Params(0)
