@@ -67,9 +67,7 @@ Module modPing
         Dim request As System.Net.WebRequest
 
         ' Create a Uri
-        Dim hyperlink1 As New Uri(hyperlink)
-
-        request = System.Net.WebRequest.Create(hyperlink1)
+        request = System.Net.WebRequest.Create(New Uri(hyperlink))
 
         Dim resp As System.Net.WebResponse
 

@@ -12,9 +12,7 @@ Module modSettings
         sr = New IO.StreamReader(fs)
         Dim i As Integer = 0
         Do While sr.Peek <> -1
-            Dim onecharacter As String
-            onecharacter = sr.ReadLine()
-            Settings(i) = onecharacter
+            Settings(i) = sr.ReadLine()
             i = i + 1
         Loop
         sr.Close()
